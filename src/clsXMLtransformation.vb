@@ -244,12 +244,10 @@ Public Class clsXMLtransformation
             ' longer than RefNoLen gives a negative width, and PadLeft throws.
             strReferenceNumber = strReferenceNumber & iRequest_Id.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(strReferenceNumber), "0")
 
-            ' The width passed is the configured length minus the current length, not the
-            ' configured length itself. With DebitAclen 16, a 6-digit account is padded to 10
-            ' characters, and an account of 8 or more digits is left unchanged. The credit account
-            ' on the next line follows the same rule.
-            strDebitAccNo = strDebitAccNo.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("DebitAclen")(0).InnerText) - Len(strDebitAccNo), "0")
-            strCreditAccNo = strCreditAccNo.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CreditAclen")(0).InnerText) - Len(strCreditAccNo), "0")
+            ' Both account numbers are left-padded to their configured lengths. With DebitAclen
+            ' 16, a 6-digit account becomes 16 characters, and a longer account is left unchanged.
+            strDebitAccNo = strDebitAccNo.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("DebitAclen")(0).InnerText), "0")
+            strCreditAccNo = strCreditAccNo.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CreditAclen")(0).InnerText), "0")
 
 
             strAmountMultiplier = xmlFENSANORDefaultParam.GetElementsByTagName("AmountMultiplier")(0).InnerText
@@ -257,11 +255,10 @@ Public Class clsXMLtransformation
             ' multiplier "100" gives 12550. Both strings are parsed with the current culture, and
             ' Math.Round uses its default midpoint rule.
             strTransactionAmt = Math.Round(System.Convert.ToDouble(strTransactionAmt) * System.Convert.ToDouble(strAmountMultiplier), 0).ToString
-            ' Uses the same width arithmetic as the account numbers. With TranAmtlen 12, "12550"
-            ' (5 characters) is padded to width 7, giving "0012550".
-            strTransactionAmt = strTransactionAmt.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("TranAmtlen")(0).InnerText) - Len(strTransactionAmt), "0")
+            ' Padded like the account numbers. With TranAmtlen 12, "12550" becomes "000000012550".
+            strTransactionAmt = strTransactionAmt.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("TranAmtlen")(0).InnerText), "0")
 
-            strCommisionAmt = strCommisionAmt.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CommAmtlen")(0).InnerText) - Len(strCommisionAmt), "0")
+            strCommisionAmt = strCommisionAmt.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CommAmtlen")(0).InnerText), "0")
 
             strRefNoFixedVal = ""
 
@@ -304,17 +301,16 @@ Public Class clsXMLtransformation
             Dim xmlRoot As XmlElement = xmlDocFENSANORRequest.CreateElement("XML")
             xmlDocFENSANORRequest.AppendChild(xmlRoot)
             Dim strAccountNo As String = GetSingleNodeTextbyNodePath(xmlComeFromIntegra, "/Data/AccountNo")
-            ' VB's Len on an Integer returns its storage size, 4, rather than its digit count, so
-            ' this is RefNoLen minus 4 whatever the request id is.
-            Dim iRefNoPaddRightLength As Integer = Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(iRequest_Id)
+            ' RefNoLen minus the request id's digit count.
+            Dim iRefNoPaddRightLength As Integer = Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(iRequest_Id.ToString)
             Dim strReferenceNumber As String
             strReferenceNumber = iTxnRefNum
             strReferenceNumber = strReferenceNumber & iRequest_Id.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(strReferenceNumber), "0")
 
             ' This assignment replaces the reference built just above and is the one sent. The
-            ' prefix is right-padded with zeros to RefNoLen minus 4, then the unpadded id is
-            ' appended. For example, RefNoLen 16 with id 42 gives the 7-character prefix plus
-            ' "00000" plus "42", 14 characters in all.
+            ' prefix is right-padded with zeros to RefNoLen minus the id's digit count, then the
+            ' unpadded id is appended. For example, RefNoLen 16 with id 42 gives the 8-character
+            ' prefix plus "000000" plus "42", 16 characters in all.
             strReferenceNumber = iTxnRefNum.ToString.PadRight(iRefNoPaddRightLength, "0") & iRequest_Id.ToString
 
             AddXMLNode(xmlDocFENSANORRequest, xmlRoot, "ReferenceNumber", strReferenceNumber)

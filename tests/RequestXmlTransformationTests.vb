@@ -23,6 +23,8 @@ Public Class RequestXmlTransformationTests
         Dim xRequest As XElement = Request("AccountBalanceTransfer.xml")
         Dim xResponse As XElement = Transform(xRequest, 6)
         Assert.Equal({"INT_Response_GetAccountBalanceTransfer", "S"}, {xResponse.Name.LocalName, xResponse.<Data>.<Status>.Value})
+        Dim xBankRequest As XElement = BankRequest()
+        Assert.Equal({"0000001001234567", "0000001007654321", "00000000000010025", "00000000000000000"}, {xBankRequest.<DebitAccNo>.Value, xBankRequest.<CreditAccNo>.Value, xBankRequest.<TransactionAmt>.Value, xBankRequest.<CommisionAmt>.Value})
         Assert.Equal({decDebit - 100.25D, decCredit + 100.25D}, {FreeBalance("1001234567"), FreeBalance("1007654321")})
 
         xRequest.<Data>.<CrDr>.<TxnAmount>.Value = "99999.00"
@@ -45,6 +47,7 @@ Public Class RequestXmlTransformationTests
         Dim xResponse As XElement = Transform(Request("AccountEnquiry.xml"), 0)
         Assert.Equal("INT_Response_L3Creatation", xResponse.Name.LocalName)
         Assert.Equal({"20045", "C000205", "Anna", "Berg", "205"}, {xResponse.<account>.Value, xResponse.<cif>.Value, xResponse.<firstname>.Value, xResponse.<lname>.Value, xResponse.<HOME_BRANCH>.Value})
+        Assert.Equal("FENSANOR" & iRequest_Id.ToString.PadLeft(8, "0"c), BankRequest().<ReferenceNumber>.Value)
     End Sub
 
     <Fact>
@@ -99,6 +102,10 @@ Public Class RequestXmlTransformationTests
         Dim xmlRequest As New XmlDocument
         xmlRequest.LoadXml(xRequest.ToString())
         Return XElement.Parse(New ObteNia.clsXMLtransformation().RequestXmlTransformation(xmlRequest, iMode, iRequest_Id).OuterXml)
+    End Function
+
+    Private Function BankRequest() As XElement
+        Return XElement.Parse(Query("SELECT Xml FROM RequestResponseXML WHERE Request_Id = @Request_Id AND Xml_Type = 2").Rows(0)(0))
     End Function
 
     Private Function FreeBalance(ByVal strAccountNo As String) As Decimal
