@@ -23,7 +23,7 @@ Public Class clsXMLtransformation
     ''' balance and enquiry builders start their ReferenceNumber from it, so calling a builder first
     ''' would leave it Nothing.
     ''' </summary>
-    Dim iTxnRefNum As String
+    Dim strRefNoPrefix As String
     ''' <summary>
     ''' Replaced with a fresh instance at the start of every RequestXmlTransformation call;
     ''' GetResponseFromFENSANORByInterfaceName also uses it to look up the bank response file name
@@ -73,7 +73,7 @@ Public Class clsXMLtransformation
             ' Must be set before the Select, because CreateRequestDataBlockAccountBalanceXml and
             ' CreateRequestDataBlockAccountEnquiryXml read this field to start their reference
             ' numbers.
-            iTxnRefNum = "FENSANOR"
+            strRefNoPrefix = "FENSANOR"
 
             ' Each case loads its own default parameters first, because the builder and later the
             ' connector both read values such as RefNoLen and BankCode from that document.
@@ -149,7 +149,7 @@ Public Class clsXMLtransformation
             Dim strAccountNo As String = GetSingleNodeTextbyNodePath(xmlComeFromIntegra, "/Data/AccountNo")
             Dim iRefNoPaddRightLength As Integer = Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(iRequest_Id)
             Dim strReferenceNumber As String
-            strReferenceNumber = iTxnRefNum
+            strReferenceNumber = strRefNoPrefix
             ' The id is zero-padded so that prefix plus id fills RefNoLen. For example, with the
             ' 7-character prefix, RefNoLen 16 and request id 42, the id becomes "000000042" and
             ' the reference is 16 characters. A RefNoLen shorter than the prefix gives a negative
@@ -304,14 +304,14 @@ Public Class clsXMLtransformation
             ' RefNoLen minus the request id's digit count.
             Dim iRefNoPaddRightLength As Integer = Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(iRequest_Id.ToString)
             Dim strReferenceNumber As String
-            strReferenceNumber = iTxnRefNum
+            strReferenceNumber = strRefNoPrefix
             strReferenceNumber = strReferenceNumber & iRequest_Id.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(strReferenceNumber), "0")
 
             ' This assignment replaces the reference built just above and is the one sent. The
             ' prefix is right-padded with zeros to RefNoLen minus the id's digit count, then the
             ' unpadded id is appended. For example, RefNoLen 16 with id 42 gives the 8-character
             ' prefix plus "000000" plus "42", 16 characters in all.
-            strReferenceNumber = iTxnRefNum.ToString.PadRight(iRefNoPaddRightLength, "0") & iRequest_Id.ToString
+            strReferenceNumber = strRefNoPrefix.ToString.PadRight(iRefNoPaddRightLength, "0") & iRequest_Id.ToString
 
             AddXMLNode(xmlDocFENSANORRequest, xmlRoot, "ReferenceNumber", strReferenceNumber)
             AddXMLNode(xmlDocFENSANORRequest, xmlRoot, "AccountNumber", strAccountNo)
@@ -478,8 +478,8 @@ Public Class clsXMLtransformation
 
             ' When several Error_Desc elements exist, only the first one's text becomes the
             ' description.
-            Dim iErrNodeCount As XmlNodeList = xmlDocFENSANORResponse.GetElementsByTagName("Error_Desc")
-            If iErrNodeCount.Count > 0 Then
+            Dim xmlErrDescList As XmlNodeList = xmlDocFENSANORResponse.GetElementsByTagName("Error_Desc")
+            If xmlErrDescList.Count > 0 Then
                 strErrorCode = "1"
                 strErrorDescription = xmlDocFENSANORResponse.GetElementsByTagName("Error_Desc").Item(0).InnerText
             End If
@@ -640,9 +640,9 @@ Public Class clsXMLtransformation
     ''' </summary>
     Private Function GetStatusFENSANORResponse(ByVal iInterface_Mode As Integer, ByVal xmlDocFENSANORResponse As XmlDocument) As Char
         Dim strResponseStatus As Char = "F"
-        Dim iErrNodeCount As XmlNodeList = xmlDocFENSANORResponse.GetElementsByTagName("ActCode")
-        If iErrNodeCount.Count > 0 Then
-            If iErrNodeCount.Item(0).InnerText.Trim = "000" Then
+        Dim xmlActCodeList As XmlNodeList = xmlDocFENSANORResponse.GetElementsByTagName("ActCode")
+        If xmlActCodeList.Count > 0 Then
+            If xmlActCodeList.Item(0).InnerText.Trim = "000" Then
                 strResponseStatus = "S"
             End If
         End If
