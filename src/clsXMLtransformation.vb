@@ -147,7 +147,6 @@ Public Class clsXMLtransformation
             Dim xmlRoot As XmlElement = xmlDocFENSANORRequest.CreateElement("XML")
             xmlDocFENSANORRequest.AppendChild(xmlRoot)
             Dim strAccountNo As String = GetSingleNodeTextbyNodePath(xmlComeFromIntegra, "/Data/AccountNo")
-            Dim iRefNoPaddRightLength As Integer = Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(iRequest_Id)
             Dim strReferenceNumber As String
             strReferenceNumber = strRefNoPrefix
             ' The id is zero-padded so that prefix plus id fills RefNoLen. For example, with the
@@ -177,12 +176,10 @@ Public Class clsXMLtransformation
             Dim strDebitAccNo As String
             Dim strCreditAccNo As String
             Dim strCurrency As String
-            Dim i As Integer
             Dim strRefNoFixedVal As String
             Dim strNarration As String
             Dim strAmountMultiplier As String
             Dim strTransactionAmt As String
-            Dim iRefNoPaddRightLength As Integer = Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(iRequest_Id)
             Dim strJDay As String = ConvertToJulianday()
             Dim strTrancationType As String
             Dim xmlRoot As XmlElement = xmlDocFENSANORRequest.CreateElement("XML")
@@ -191,7 +188,7 @@ Public Class clsXMLtransformation
             ' Transaction type and commission amount come straight from the default parameters,
             ' not from the incoming request, so every transfer for this interface carries the same
             ' values.
-            strTrancationType = xmlFENSANORDefaultParam.GetElementsByTagName("Txntype")(0).InnerText.ToString
+            strTrancationType = xmlFENSANORDefaultParam.GetElementsByTagName("Txntype")(0).InnerText
 
             strDebitAccNo = ""
             strCreditAccNo = ""
@@ -206,7 +203,6 @@ Public Class clsXMLtransformation
             ' that the outer Catch rethrows.
             Dim xmlIntegraCrDrList As XmlNodeList = xmlComeFromIntegra.GetElementsByTagName("CrDr")
             For Each CrDrNode As XmlNode In xmlIntegraCrDrList
-                i = i + 1
                 Dim strCrDrType As String = CrDrNode.Item("Type").InnerText
                 If strCrDrType = "Dr" Then
                     strDebitAccNo = CrDrNode.Item("AccountNo").InnerText
@@ -234,7 +230,7 @@ Public Class clsXMLtransformation
                 Throw ex
             End Try
 
-            strRefNoFixedVal = xmlFENSANORDefaultParam.GetElementsByTagName("RefNoFixedVal")(0).InnerText.ToString
+            strRefNoFixedVal = xmlFENSANORDefaultParam.GetElementsByTagName("RefNoFixedVal")(0).InnerText
             ' Fixed value, 4-digit current year, 3-digit day of year and branch code left-padded
             ' to 5 digits, in that order. A 2-character fixed value gives a 14-character stem
             ' before the request id is added.
@@ -246,19 +242,19 @@ Public Class clsXMLtransformation
 
             ' Both account numbers are left-padded to their configured lengths. With DebitAclen
             ' 16, a 6-digit account becomes 16 characters, and a longer account is left unchanged.
-            strDebitAccNo = strDebitAccNo.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("DebitAclen")(0).InnerText), "0")
-            strCreditAccNo = strCreditAccNo.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CreditAclen")(0).InnerText), "0")
+            strDebitAccNo = strDebitAccNo.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("DebitAclen")(0).InnerText), "0")
+            strCreditAccNo = strCreditAccNo.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CreditAclen")(0).InnerText), "0")
 
 
             strAmountMultiplier = xmlFENSANORDefaultParam.GetElementsByTagName("AmountMultiplier")(0).InnerText
             ' Converts the decimal amount to whole minor units. For example, "125.50" times
             ' multiplier "100" gives 12550. Both strings are parsed with the current culture, and
             ' Math.Round uses its default midpoint rule.
-            strTransactionAmt = Math.Round(System.Convert.ToDouble(strTransactionAmt) * System.Convert.ToDouble(strAmountMultiplier), 0).ToString
+            strTransactionAmt = Math.Round(Convert.ToDouble(strTransactionAmt) * Convert.ToDouble(strAmountMultiplier), 0).ToString
             ' Padded like the account numbers. With TranAmtlen 12, "12550" becomes "000000012550".
-            strTransactionAmt = strTransactionAmt.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("TranAmtlen")(0).InnerText), "0")
+            strTransactionAmt = strTransactionAmt.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("TranAmtlen")(0).InnerText), "0")
 
-            strCommisionAmt = strCommisionAmt.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CommAmtlen")(0).InnerText), "0")
+            strCommisionAmt = strCommisionAmt.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("CommAmtlen")(0).InnerText), "0")
 
             strRefNoFixedVal = ""
 
@@ -311,7 +307,7 @@ Public Class clsXMLtransformation
             ' prefix is right-padded with zeros to RefNoLen minus the id's digit count, then the
             ' unpadded id is appended. For example, RefNoLen 16 with id 42 gives the 8-character
             ' prefix plus "000000" plus "42", 16 characters in all.
-            strReferenceNumber = strRefNoPrefix.ToString.PadRight(iRefNoPaddRightLength, "0") & iRequest_Id.ToString
+            strReferenceNumber = strRefNoPrefix.PadRight(iRefNoPaddRightLength, "0") & iRequest_Id.ToString
 
             AddXMLNode(xmlDocFENSANORRequest, xmlRoot, "ReferenceNumber", strReferenceNumber)
             AddXMLNode(xmlDocFENSANORRequest, xmlRoot, "AccountNumber", strAccountNo)
@@ -415,14 +411,11 @@ Public Class clsXMLtransformation
 
 
                 strAccountStatus = "Y"
-                Dim iFENSANORParsable As Decimal
                 ' Parsing through Decimal normalises the balance text; "0001250.50" becomes
                 ' "1250.50" when converted back to a string with the current culture. A
                 ' non-numeric balance throws here and produces the transformation error document
                 ' instead.
-                iFENSANORParsable = Convert.ToDecimal(strFreeBalance)
-
-                strFreeBalance = iFENSANORParsable
+                strFreeBalance = Convert.ToDecimal(strFreeBalance)
 
                 AddXMLNode(xmlDocFENSANORRespToIntegraRes, xmlReqBody, "Status", "S")
                 AddXMLNode(xmlDocFENSANORRespToIntegraRes, xmlReqBody, "ErrorDesc", strErrorDescription.Trim)
@@ -873,7 +866,7 @@ Public Class clsXMLtransformation
     ''' strings that are already 20 characters or longer are returned unchanged.
     ''' </summary>
     Private Function ChangeAmount20Digit(ByVal strAmount As String) As String
-        Return strAmount.ToString.PadLeft(20, "0")
+        Return strAmount.PadLeft(20, "0")
     End Function
 #End Region
 End Class
