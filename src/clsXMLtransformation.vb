@@ -150,7 +150,7 @@ Public Class clsXMLtransformation
             Dim strReferenceNumber As String
             strReferenceNumber = strRefNoPrefix
             ' The id is zero-padded so that prefix plus id fills RefNoLen. For example, with the
-            ' 7-character prefix, RefNoLen 16 and request id 42, the id becomes "000000042" and
+            ' 8-character prefix, RefNoLen 16 and request id 42, the id becomes "00000042" and
             ' the reference is 16 characters. A RefNoLen shorter than the prefix gives a negative
             ' width, and PadLeft throws.
             strReferenceNumber = strReferenceNumber & iRequest_Id.ToString.PadLeft(Convert.ToInt16(xmlFENSANORDefaultParam.GetElementsByTagName("RefNoLen")(0).InnerText) - Len(strReferenceNumber), "0")
@@ -486,13 +486,12 @@ Public Class clsXMLtransformation
             Else
                 AddXMLNode(xmlDocFENSANORRespToIntegraRes, xmlReqBody, "Status", "F")
                 AddXMLNode(xmlDocFENSANORRespToIntegraRes, xmlReqBody, "ErrorDesc", strErrorDescription)
-                ' An exception while building this response is logged with the same source label
-                ' as the entry point, then turned into a transformation error document.
                 AddXMLNode(xmlDocFENSANORRespToIntegraRes, xmlReqBody, "RefNo", strRefNo)
             End If
 
         Catch ex As Exception
-
+            ' An exception while building this response is logged with the same source label
+            ' as the entry point, then turned into a transformation error document.
             Dim strErrSource As String = "clsxmltransformation : RequestXmlTransformation "
             Dim strErrStackTrace As String = ex.StackTrace
             Dim strErrNumber As String = Err.Number
