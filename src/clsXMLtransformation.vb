@@ -474,7 +474,7 @@ Public Class clsXMLtransformation
             Dim xmlErrDescList As XmlNodeList = xmlDocFENSANORResponse.GetElementsByTagName("Error_Desc")
             If xmlErrDescList.Count > 0 Then
                 strErrorCode = "1"
-                strErrorDescription = xmlDocFENSANORResponse.GetElementsByTagName("Error_Desc").Item(0).InnerText
+                strErrorDescription = xmlErrDescList.Item(0).InnerText
             End If
 
             ' The string is compared with the integer 0 through VB conversion: "0" is equal and
